@@ -1,0 +1,32 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports GTA
+
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>Starts AC130 the way the host does, in a fresh world, and reads what the stand-in logged.</summary>
+Module Helpers
+    ''' <summary>A new script with these settings, ticked ten times so that it has loaded.</summary>
+    Function Load(Optional ini As String = Nothing, Optional withArt As Boolean = True) As AC130
+        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+        If Not withArt Then Environment.CurrentDirectory = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "ac130-no-art")).FullName
+        Directory.CreateDirectory("Scripts")
+        File.Delete("Scripts/AC130.ini")
+        If ini IsNot Nothing Then File.WriteAllText("Scripts/AC130.ini", ini)
+        Host.Reset()
+        Dim script As New AC130()
+        Ticks(script, 10)
+        Return script
+    End Function
+
+    Sub Ticks(script As AC130, n As Integer)
+        For i = 1 To n
+            Host.Tick(script)
+        Next
+    End Sub
+
+    ''' <summary>How often the log holds a line that starts with this text.</summary>
+    Function Logged(start As String) As Integer
+        Return Host.Log.Where(Function(l) l.StartsWith(start)).Count()
+    End Function
+End Module
