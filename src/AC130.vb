@@ -89,6 +89,7 @@ Public Class AC130
         ' True when bNoiseFX is absent or stored as LButton's value, since that is also the
         ' fallback.
         bNoiseFX = (Settings.GetValueKey("bNoiseFX", "General", Keys.LButton) = Keys.LButton)
+        bCrosshair = (Settings.GetValueKey("bCrosshair", "General", Keys.LButton) = Keys.LButton)
         ' The default written above makes this read return the stored value. The fallback only
         ' matters if that entry cannot be read.
         maxDistFindTargets = CType(Settings.GetValueKey("maxDistFindTargets", "General", Keys.H Or Keys.F17), Integer)

@@ -25,6 +25,17 @@ Module Helpers
         Next
     End Sub
 
+    ''' <summary>Calls the gunship (F7, or F8 for DeadEye) and ticks once.</summary>
+    Sub CallIn(script As AC130, Optional key As Keys = Keys.F7)
+        Host.Press(script, key)
+        Host.Tick(script)
+    End Sub
+
+    ''' <summary>How many draws of the last frame start with this text.</summary>
+    Function Drawn(start As String) As Integer
+        Return Host.Frame.Where(Function(l) l.StartsWith(start)).Count()
+    End Function
+
     ''' <summary>How often the log holds a line that starts with this text.</summary>
     Function Logged(start As String) As Integer
         Return Host.Log.Where(Function(l) l.StartsWith(start)).Count()
