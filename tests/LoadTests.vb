@@ -16,6 +16,8 @@ Public Class LoadTests
             Assert.Contains(entry, ini)
         Next
         Assert.Equal(2, Logged("console: "))
+        Assert.Equal(10, Host.Entities.OfType(Of GTA.Object)().Where(Function(o) o.Model.Name = "w_grenade").Count())
+        Assert.Equal(13, Host.Entities.OfType(Of GTA.Object)().Where(Function(o) Not o.Visible).Count())
 
         Host.Press(script, Keys.F9)
         Assert.Contains("message: Calling AC130...", Host.Log)
