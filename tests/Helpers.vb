@@ -40,4 +40,20 @@ Module Helpers
     Function Logged(start As String) As Integer
         Return Host.Log.Where(Function(l) l.StartsWith(start)).Count()
     End Function
+
+    ''' <summary>The first object of the script's with this model.</summary>
+    Function Obj(model As String) As GTA.Object
+        Return Host.Entities.OfType(Of GTA.Object)().First(Function(o) o.Model.Name = model)
+    End Function
+
+    ''' <summary>The numbers passed to the last logged call of this native.</summary>
+    Function Args(native As String) As Single()
+        Dim line = Host.Log.Last(Function(l) l.StartsWith("native: " & native & "("))
+        Return line.Substring(line.IndexOf("(") + 1).TrimEnd(")"c).Split(","c).Select(Function(a) Single.Parse(a, Globalization.CultureInfo.InvariantCulture)).ToArray()
+    End Function
+
+    ''' <summary>Where a ray from this point along this direction meets the ground.</summary>
+    Function GroundHit(from As Vector3, direction As Vector3) As Vector3
+        Return from + direction * (from.Z / -direction.Z)
+    End Function
 End Module

@@ -22,4 +22,11 @@ Public Class LoadTests
         Host.Press(script, Keys.F9)
         Assert.Contains("message: Calling AC130...", Host.Log)
     End Sub
+
+    <Fact>
+    Sub ANonNumericCustomWidthMakesTheLoadFailAndTheErrorReachesTheHost()
+        Load("[General]" & vbLf & "custom_width=wide")
+        Assert.Equal(1, Logged("error: FormatException"))
+        Assert.Empty(Host.Entities.OfType(Of GTA.Object)())
+    End Sub
 End Class
