@@ -312,15 +312,11 @@ Namespace GTA
     End Class
 
     Public Class Light
-        Public Color As System.Drawing.Color
-        Public Range As Single
         Public Intensity As Single
         Public Position As Vector3
         Public Enabled As Boolean
 
         Public Sub New(color As System.Drawing.Color, range As Single, intensity As Single)
-            Me.Color = color
-            Me.Range = range
             Me.Intensity = intensity
             Host.Lights.Add(Me)
         End Sub

@@ -126,12 +126,10 @@ Namespace GTA
     ''' <summary>A texture from a file's bytes, numbered in the order made.</summary>
     Public Class Texture
         Public ReadOnly Number As Integer
-        Public ReadOnly Data As Byte()
 
         Public Sub New(data As Byte())
             Host.lastTexture += 1
             Number = Host.lastTexture
-            Me.Data = data
         End Sub
 
         Public Overrides Function ToString() As String
