@@ -8,7 +8,7 @@ Namespace GTA
     Public NotInheritable Class Host
         Public Shared ReadOnly Log As New List(Of String)
         ''' <summary>The draws of the last frame.</summary>
-        Public Shared Frame As New List(Of String)
+        Public Shared ReadOnly Frame As New List(Of String)
         Public Shared Echo As Boolean
         Public Shared ReadOnly Entities As New List(Of Entity)
         Public Shared ReadOnly Lights As New List(Of Light)
@@ -54,9 +54,8 @@ Namespace GTA
             FollowPlayer(-Game.Mouse.Movement.X * 20, -Game.Mouse.Movement.Y * 20)
             script.RaiseTick()
             MoveEntities()
-            Dim e As New GraphicsEventArgs()
-            Frame = New List(Of String)
-            script.RaisePerFrameDrawing(e)
+            Frame.Clear()
+            script.RaisePerFrameDrawing(New GraphicsEventArgs())
             Game.Mouse.Movement = PointF.Empty
         End Sub
 
