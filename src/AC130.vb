@@ -137,7 +137,6 @@ Public Class AC130
                 plane.Visible = False
                 GTA.Native.Function.Call("SET_OBJECT_COLLISION", plane, False)
             End If
-            If Exists(camAimHUDObj) Then camAimHUDObj.Visible = False
 
             'if the list is populated after deleting the objects...
             For Each tmp2 In dot40mmList

@@ -17,7 +17,8 @@ Public Class LoadTests
         Next
         Assert.Equal(2, Logged("console: "))
         Assert.Equal(10, Host.Entities.OfType(Of GTA.Object)().Where(Function(o) o.Model.Name = "w_grenade").Count())
-        Assert.Equal(13, Host.Entities.OfType(Of GTA.Object)().Where(Function(o) Not o.Visible).Count())
+        Dim hidden = Host.Entities.OfType(Of GTA.Object)().Where(Function(o) Not o.Visible).Select(Function(o) o.Model.Name)
+        Assert.Equal({"cj_plane_1", "cj_rpg_rocket"}.Concat(Enumerable.Repeat("w_grenade", 10)), hidden.OrderBy(Function(n) n))
 
         Host.Press(script, Keys.F9)
         Assert.Contains("message: Calling AC130...", Host.Log)
