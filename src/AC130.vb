@@ -921,6 +921,7 @@ Public Class AC130
             Rocket.Visible = False
             camAC130.Deactivate()
             camRocket.Deactivate()
+            camDEAim.Deactivate()
             NightVisionMode = 0
 
             ClearNVLists()

@@ -31,6 +31,11 @@ Public Class DeadEyeTests
         Assert.InRange(plane.Position.DistanceTo(New Vector3(0, -5, 251)), 0, 0.01)
         Ticks(script, 40)
         Assert.Equal(-1, car.PetrolTankHealth)
+
+        CallIn(script, Keys.F8)
+        Host.Release(script, Keys.RButton)
+        Host.Tick(script)
+        Assert.Same(Game.DefaultCamera, Game.CurrentCamera)
     End Sub
 
     <Fact>
