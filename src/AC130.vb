@@ -2114,27 +2114,27 @@ Public Class AC130
         If bInAC130 AndAlso (bDisableTextures OrElse bErroDraw OrElse Not bCrosshair) Then
             If Not bDeadEye OrElse (bDeadEye AndAlso Game.isKeyPressed(Keys.RButton)) Then
                 'crosshair
-                drawRectangleAux(e, myWidth / 2, myHeight / 2, 5, 5, Color.FromArgb(150, 255, 0, 0)) 'Red spot for the camera center
+                drawRectangleAux(e, 1664 / 2, 1012 / 2, 5, 5, Color.FromArgb(150, 255, 0, 0)) 'Red spot for the camera center
             End If
 
             If Not bDeadEye AndAlso currWeapon = 0 OrElse (bDeadEye AndAlso Game.isKeyPressed(Keys.RButton)) Then
-                drawRectangleAux(e, myWidth / 2, myHeight / 2.5, 300, 2, Color.FromArgb(100, 255, 255, 255))
-                drawRectangleAux(e, myWidth / 2, myHeight / 1.67, 300, 2, Color.FromArgb(100, 255, 255, 255))
-                drawRectangleAux(e, myWidth / 1.699, myHeight / 2, 2, 200, Color.FromArgb(100, 255, 255, 255))
-                drawRectangleAux(e, myWidth / 2.44, myHeight / 2, 2, 200, Color.FromArgb(100, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 2, 1012 / 2.5, 300, 2, Color.FromArgb(100, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 2, 1012 / 1.67, 300, 2, Color.FromArgb(100, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 1.699, 1012 / 2, 2, 200, Color.FromArgb(100, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 2.44, 1012 / 2, 2, 200, Color.FromArgb(100, 255, 255, 255))
 
-                drawRectangleAux(e, myWidth / 2.64, myHeight / 2, 100, 2, Color.FromArgb(100, 255, 255, 255))
-                drawRectangleAux(e, myWidth / 1.615, myHeight / 2, 100, 2, Color.FromArgb(100, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 2.64, 1012 / 2, 100, 2, Color.FromArgb(100, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 1.615, 1012 / 2, 100, 2, Color.FromArgb(100, 255, 255, 255))
 
-                drawRectangleAux(e, myWidth / 2, myHeight / 2.85, 2, 100, Color.FromArgb(100, 255, 255, 255))
-                drawRectangleAux(e, myWidth / 2, myHeight / 1.541, 2, 100, Color.FromArgb(100, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 2, 1012 / 2.85, 2, 100, Color.FromArgb(100, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 2, 1012 / 1.541, 2, 100, Color.FromArgb(100, 255, 255, 255))
             ElseIf Not bDeadEye AndAlso currWeapon = 1 Then
-                drawRectangleAux(e, myWidth / 2, myHeight / 2, 400, 2, Color.FromArgb(75, 255, 255, 255))
-                drawRectangleAux(e, myWidth / 2, myHeight / 2, 2, 250, Color.FromArgb(75, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 2, 1012 / 2, 400, 2, Color.FromArgb(75, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 2, 1012 / 2, 2, 250, Color.FromArgb(75, 255, 255, 255))
             ElseIf Not bDeadEye AndAlso currWeapon = 2 Then
-                drawRectangleAux(e, myWidth / 2.35, myHeight / 2, 200, 2, Color.FromArgb(75, 255, 255, 255))
-                drawRectangleAux(e, myWidth / 1.74, myHeight / 2, 200, 2, Color.FromArgb(75, 255, 255, 255))
-                drawRectangleAux(e, myWidth / 2, myHeight / 1.73, 2, 125, Color.FromArgb(75, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 2.35, 1012 / 2, 200, 2, Color.FromArgb(75, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 1.74, 1012 / 2, 200, 2, Color.FromArgb(75, 255, 255, 255))
+                drawRectangleAux(e, 1664 / 2, 1012 / 1.73, 2, 125, Color.FromArgb(75, 255, 255, 255))
             End If
 
             If currWeapon = 0 Then

@@ -13,6 +13,8 @@ Public Class HudTests
         script = Load("[General]" & vbLf & "bCrosshair=0")
         CallIn(script)
         Assert.Equal(8, Host.Frame.Where(Function(l) l.StartsWith("rectangle") AndAlso l.EndsWith("64ffffff")).Count())
+        Assert.Equal(1, Drawn("rectangle at 960 540 size 5.8 5.3 96ff0000"))
+        Assert.Equal(1, Drawn("rectangle at 960 432 size 346.2 2.1 64ffffff"))
         Assert.Equal(1, Drawn("text ""D1 - 105mm"" at 15 771.4 White"))
         Assert.Equal(1, Drawn("text ""D2 - 40mm"" at 15 744.8 Gray"))
         Assert.Equal(1, Drawn("text ""D3 - 20mm"" at 15 720 Gray"))
