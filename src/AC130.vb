@@ -1641,7 +1641,7 @@ Public Class AC130
             End If
         End If
 
-        For Each bullet In dot40mmList
+        For Each bullet In dot40mmList.ToArray()
             If Exists(bullet.bullet) Then
                 If bullet.launched Then
                     ' A grenade explodes once it is more than 20 units from the plane and touching
@@ -1702,7 +1702,7 @@ Public Class AC130
             Else
                 'Creating missing bullet
                 Dim createBullet As New dot40mm(Player.Character.Position + Vector3.WorldUp * 2, plane)
-                dot40mmList.Add(createBullet)
+                dot40mmList(dot40mmList.IndexOf(bullet)) = createBullet
 
             End If
         Next

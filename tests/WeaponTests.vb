@@ -109,6 +109,11 @@ Public Class WeaponTests
         Assert.Equal(1000, car.PetrolTankHealth)
         Assert.NotNull(grenade.AttachedTo)
         Assert.False(grenade.Visible)
+
+        grenade.Delete()
+        Ticks(script, 2)
+        Assert.Equal(0, Logged("error: "))
+        Assert.Equal(10, Host.Entities.OfType(Of GTA.Object)().Count(Function(o) o.Model.Name = "w_grenade"))
     End Sub
 
     <Fact>
