@@ -1196,6 +1196,7 @@ Public Class AC130
                 End If
 
                 ' Queued shells are spent one per weapon cooldown while the target stays valid.
+                ' A lost target drops the rest of the queue.
                 If DEShoots > 0 Then
                     DETargetUpdateVec()
 
@@ -1207,6 +1208,8 @@ Public Class AC130
                             DEShoots -= 1
                             Fire20mm(True)
                         End If
+                    Else
+                        DEShoots = 0
                     End If
                 End If
             Else

@@ -3,6 +3,15 @@ Imports GTA
 Imports Xunit
 
 Public Class DeadEyeTests
+    ''' <summary>A car 30 ahead; DeadEye called and the aim held on it.</summary>
+    Private Function AimAtACar(script As AC130) As Entity
+        Dim car = Host.Spawn("car", New Vector3(0, 30, 1.2F))
+        CallIn(script, Keys.F8)
+        Host.Hold(script, Keys.RButton)
+        Ticks(script, 2)
+        Return car
+    End Function
+
     <Fact>
     Sub DeadEyeCirclesTheVisiblePlaneAimsFromTheHeadLocksTheTargetAndDivesA105mmOnIt()
         Dim script = Load()
@@ -41,10 +50,7 @@ Public Class DeadEyeTests
     <Fact>
     Sub DeadEyeSendsTenGrenadesFrom100AboveAndTwentyBurstsFrom50AboveTheTarget()
         Dim script = Load()
-        Dim car = Host.Spawn("car", New Vector3(0, 30, 1.2F))
-        CallIn(script, Keys.F8)
-        Host.Hold(script, Keys.RButton)
-        Ticks(script, 2)
+        Dim car = AimAtACar(script)
         Host.Press(script, Keys.D2)
         Host.Tick(script)
         Dim grenade = Host.Entities.OfType(Of GTA.Object)().Single(Function(o) o.Model.Name = "w_grenade" AndAlso o.AttachedTo Is Nothing)
@@ -56,6 +62,18 @@ Public Class DeadEyeTests
         Ticks(script, 60)
         Assert.Equal(20 * 3, Logged("native: FIRE_SINGLE_BULLET("))
         Assert.Equal(car.Position.Z + 50, Args("FIRE_SINGLE_BULLET")(2), 3)
+
+        Dim lost = Load()
+        Dim target = AimAtACar(lost)
+        Host.Press(lost, Keys.D3)
+        Host.Tick(lost)
+        target.Delete()
+        Host.Tick(lost)
+        Host.Spawn("car", target.Position)
+        Dim fired = Logged("native: FIRE_SINGLE_BULLET("), marked = Logged("native: DRAW_CHECKPOINT")
+        Ticks(lost, 25)
+        Assert.Equal(fired, Logged("native: FIRE_SINGLE_BULLET("))
+        Assert.True(Logged("native: DRAW_CHECKPOINT") > marked)
     End Sub
 
     <Fact>
