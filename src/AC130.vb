@@ -184,8 +184,10 @@ Public Class AC130
             'delete peds and vehicles from list if they don't exists and remove the light
             For Each pedItem In NVPedList
                 ' AndAlso binds tighter than OrElse. An entry is dropped when its ped is gone, or
-                ' when a death fade was started (removeTime not -666) and has run out.
-                If Not Exists(pedItem.p) OrElse pedItem.removeTime <> -666 AndAlso pedItem.removeTime <= 0 Then pedItem.delete()
+                ' when a death fade was started (removeTime not -666) and has run out. A ped entry
+                ' is only hidden here, so that a new ped can reuse its lights; the rest are deleted
+                ' below.
+                If Not Exists(pedItem.p) OrElse pedItem.removeTime <> -666 AndAlso pedItem.removeTime <= 0 Then pedItem.hide()
             Next
 
             For Each veh In NVVehList
@@ -251,8 +253,8 @@ Public Class AC130
             NVFoundVeh = GTA.World.GetAllVehicles()
 
             For Each v In NVFoundVeh
-                ' A reused vehicle entry keeps the cached dimensions and light count of the
-                ' vehicle it held before.
+                ' A new vehicle takes the place of an entry whose vehicle no longer exists, as a
+                ' new entry with lights for its own dimensions, since that entry's were deleted above.
                 If Exists(v) AndAlso v.Health > 0 AndAlso v <> Player.Character.CurrentVehicle Then 'Do not add your own vehicle
                     Try
                         foundPed = False
@@ -276,7 +278,7 @@ Public Class AC130
                                 createVeh.v = v
                                 NVVehList.Add(createVeh)
                             Else
-                                NVVehList(NVVehList.IndexOf(createVeh)).v = v
+                                NVVehList(NVVehList.IndexOf(createVeh)) = New NVVeh With {.v = v}
                             End If
                         End If
                     Catch
