@@ -43,23 +43,23 @@ Public Class AC130
         camHeight = 0
         camHeightAux = 0
 
-        ' GetValueKey returns the passed default when the entry is missing, and this combined
-        ' value is no normal hotkey. A match means the entry is absent, so a default is written
-        ' without overwriting user values.
-        If Settings.GetValueKey("bCrosshair", "General", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("bCrosshair", "General", 1)
-        If Settings.GetValueKey("maxDistFindTargets", "General", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("maxDistFindTargets", "General", 200)
+        ' GetValueKey returns the passed default when the entry is missing, and -1 is no normal
+        ' hotkey. A match means the entry is absent, so a default is written without overwriting
+        ' user values.
+        If Settings.GetValueKey("bCrosshair", "General", -1) = -1 Then Settings.SetValue("bCrosshair", "General", 1)
+        If Settings.GetValueKey("maxDistFindTargets", "General", -1) = -1 Then Settings.SetValue("maxDistFindTargets", "General", 200)
 
-        If Settings.GetValueKey("hkActivate1", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("hkActivate1", "HotKeys", Keys.F7)
-        If Settings.GetValueKey("hkActivate2", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("hkActivate2", "HotKeys", Keys.F8)
-        If Settings.GetValueKey("hkShoot", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("hkShoot", "HotKeys", Keys.LButton)
-        If Settings.GetValueKey("hkChangeGun", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("hkChangeGun", "HotKeys", Keys.RButton)
-        If Settings.GetValueKey("hkNightvision", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("hkNightvision", "HotKeys", Keys.N)
-        If Settings.GetValueKey("hkCameraMode", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("hkCameraMode", "HotKeys", Keys.C)
-        If Settings.GetValueKey("hkSwTo105mm", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("hkSwTo105mm", "HotKeys", Keys.D1)
-        If Settings.GetValueKey("hkSwTo40mm", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("hkSwTo40mm", "HotKeys", Keys.D2)
-        If Settings.GetValueKey("hkSwTo20mm", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("hkSwTo20mm", "HotKeys", Keys.D3)
-        If Settings.GetValueKey("hkSpeedUp", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("hkSpeedUp", "HotKeys", Keys.W)
-        If Settings.GetValueKey("hkSpeedDown", "HotKeys", Keys.KeyCode Or Keys.Modifiers) = (Keys.KeyCode Or Keys.Modifiers) Then Settings.SetValue("hkSpeedDown", "HotKeys", Keys.S)
+        If Settings.GetValueKey("hkActivate1", "HotKeys", -1) = -1 Then Settings.SetValue("hkActivate1", "HotKeys", Keys.F7)
+        If Settings.GetValueKey("hkActivate2", "HotKeys", -1) = -1 Then Settings.SetValue("hkActivate2", "HotKeys", Keys.F8)
+        If Settings.GetValueKey("hkShoot", "HotKeys", -1) = -1 Then Settings.SetValue("hkShoot", "HotKeys", Keys.LButton)
+        If Settings.GetValueKey("hkChangeGun", "HotKeys", -1) = -1 Then Settings.SetValue("hkChangeGun", "HotKeys", Keys.RButton)
+        If Settings.GetValueKey("hkNightvision", "HotKeys", -1) = -1 Then Settings.SetValue("hkNightvision", "HotKeys", Keys.N)
+        If Settings.GetValueKey("hkCameraMode", "HotKeys", -1) = -1 Then Settings.SetValue("hkCameraMode", "HotKeys", Keys.C)
+        If Settings.GetValueKey("hkSwTo105mm", "HotKeys", -1) = -1 Then Settings.SetValue("hkSwTo105mm", "HotKeys", Keys.D1)
+        If Settings.GetValueKey("hkSwTo40mm", "HotKeys", -1) = -1 Then Settings.SetValue("hkSwTo40mm", "HotKeys", Keys.D2)
+        If Settings.GetValueKey("hkSwTo20mm", "HotKeys", -1) = -1 Then Settings.SetValue("hkSwTo20mm", "HotKeys", Keys.D3)
+        If Settings.GetValueKey("hkSpeedUp", "HotKeys", -1) = -1 Then Settings.SetValue("hkSpeedUp", "HotKeys", Keys.W)
+        If Settings.GetValueKey("hkSpeedDown", "HotKeys", -1) = -1 Then Settings.SetValue("hkSpeedDown", "HotKeys", Keys.S)
         ' String settings use an empty string as the absence marker.
         If Settings.GetValueString("bForceThermalVision", "general", "") = "" Then Settings.SetValue("bForceThermalVision", "general", "0")
         If Settings.GetValueString("bUseCustomResolution", "general", "") = "" Then Settings.SetValue("bUseCustomResolution", "general", "0")
@@ -86,13 +86,12 @@ Public Class AC130
 
         Settings.Save()
 
-        ' True when bNoiseFX is absent or stored as LButton's value, since that is also the
-        ' fallback.
-        bNoiseFX = (Settings.GetValueKey("bNoiseFX", "General", Keys.LButton) = Keys.LButton)
-        bCrosshair = (Settings.GetValueKey("bCrosshair", "General", Keys.LButton) = Keys.LButton)
+        ' True when bNoiseFX is absent or stored as 1, since that is also the fallback.
+        bNoiseFX = (Settings.GetValueKey("bNoiseFX", "General", 1) = 1)
+        bCrosshair = (Settings.GetValueKey("bCrosshair", "General", 1) = 1)
         ' The default written above makes this read return the stored value. The fallback only
         ' matters if that entry cannot be read.
-        maxDistFindTargets = CType(Settings.GetValueKey("maxDistFindTargets", "General", Keys.H Or Keys.F17), Integer)
+        maxDistFindTargets = Settings.GetValueKey("maxDistFindTargets", "General", 200)
 
         hkActivate1 = Settings.GetValueKey("hkActivate1", "HotKeys", Keys.F7)
         hkActivate2 = Settings.GetValueKey("hkActivate2", "HotKeys", Keys.F8)
