@@ -600,7 +600,7 @@ Public Class AC130
         Dim a, b As Double
         Dim x As Double
 
-        angle = angle * (0.01745277777777778) 'Convert to radians
+        angle = angle * (3.1415 / 180) 'Convert to radians
         b = Math.Sin(angle)
         a = Math.Cos(angle)
 
