@@ -1262,7 +1262,7 @@ Public Class AC130
                         ' Every tenth tick, the hidden character is moved 10 units above the
                         ' ground under the camera once it drifts more than 25 units. Between those
                         ' ticks its velocity pulls it there.
-                        playerPosAux = CType(getGroundPos(camAC130.Position, camAC130.Direction, GTA.GroundType.NextAboveCurrent), Vector3) + Vector3.WorldUp * 10
+                        playerPosAux = getGroundPos(camAC130.Position, camAC130.Direction, GTA.GroundType.NextAboveCurrent) + Vector3.WorldUp * 10
                         If playerPosAux.DistanceTo(Player.Character.Position) > 25 Then
                             Player.Character.FreezePosition = True
                             Player.Character.FreezePosition = False
@@ -1561,7 +1561,7 @@ Public Class AC130
                 If dot20mmTimeScarePeds <= 0 Then
                     dot20mmTimeScarePeds = 50
                     If Not bDeadEye Then
-                        fleePos = CType(getGroundPos(startvec, Game.CurrentCamera.Direction, GTA.GroundType.Closest), Vector3)
+                        fleePos = getGroundPos(startvec, Game.CurrentCamera.Direction, GTA.GroundType.Closest)
                     Else
                         fleePos = DETarget.vec
                     End If
@@ -1826,7 +1826,7 @@ Public Class AC130
             ElseIf camMode = 2 Then
                 ' The ground camera sits 35 units above the ground point in view, jittered within
                 ' 5 units, and holds for 1500.
-                camRocket.Position = (CType(getGroundPos(camAC130.Position, camAC130.Direction, GTA.GroundType.Closest), Vector3) + Vector3.WorldUp * 35).Around(5)
+                camRocket.Position = (getGroundPos(camAC130.Position, camAC130.Direction, GTA.GroundType.Closest) + Vector3.WorldUp * 35).Around(5)
                 camDelay = 1500
             End If
 
@@ -2015,9 +2015,9 @@ Public Class AC130
 #Region "get ground position near the camera pos"
     ''' <summary>
     ''' Steps along dir in half-steps until within 1 unit of the ground or until the distance stops
-    ''' shrinking. The result is a boxed Vector3, which callers convert with CType.
+    ''' shrinking.
     ''' </summary>
-    Private Function getGroundPos(pos As Vector3, dir As Vector3, Optional pGroundType As GTA.GroundType = GTA.GroundType.Closest) As Object
+    Private Function getGroundPos(pos As Vector3, dir As Vector3, Optional pGroundType As GTA.GroundType = GTA.GroundType.Closest) As Vector3
         Dim ground As Vector3 = GTA.World.GetGroundPosition(pos, pGroundType)
         Dim dist As Double
         Dim groundDist As Double = 100000
