@@ -1499,9 +1499,9 @@ Public Class AC130
         Else
             ' Fires when the 20mm is selected and either a DeadEye shot was requested or, in
             ' normal mode, the shot key or A is held. Holding fires every 20 intervalFix units.
-            If currWeapon = 2 AndAlso ((True = bDeadEyeShoot) OrElse (Not bDeadEyeShoot AndAlso ((Not bDeadEye AndAlso (Game.isKeyPressed(hkShoot) OrElse (xControl.IsConnected AndAlso xControl.IsButtonDown(Buttons.A)))) OrElse DEShoots > 0))) Then
+            If currWeapon = 2 AndAlso (bDeadEyeShoot OrElse (Not bDeadEyeShoot AndAlso ((Not bDeadEye AndAlso (Game.isKeyPressed(hkShoot) OrElse (xControl.IsConnected AndAlso xControl.IsButtonDown(Buttons.A)))) OrElse DEShoots > 0))) Then
                 timeShoot20mm = 20
-                Dim dist As Short = 0, tmpVeh As GTA.Vehicle, nearPed As Ped
+                Dim door As Short = 0, tmpVeh As GTA.Vehicle, nearPed As Ped
                 If Not bDeadEye Then
                     startvec = Game.CurrentCamera.Position + Game.CurrentCamera.Direction * 10
                 Else
@@ -1576,16 +1576,16 @@ Public Class AC130
                     dot20mmTimeScarePeds -= intervalFix()
                 End If
 
-                dist = 0
+                door = 0
 
                 ' Vehicles near the last bullet's end point are pushed down and lose a random
                 ' door.
                 For Each tmpVeh In GTA.World.GetVehicles(vec, 2) '2 = radius/length
                     If Exists(tmpVeh) Then
                         tmpVeh.ApplyForce(Vector3.WorldDown / 4)
-                        dist = CShort(randomNumber(0, 5))
+                        door = randomNumber(0, 5)
                         GTA.Native.Function.Call("break_car_door", _
-                                                 tmpVeh, CInt(dist), _
+                                                 tmpVeh, door, _
                                                  False)
                     End If
                 Next
