@@ -115,14 +115,14 @@ Public Class AC130
             tex20 = New GTA.Texture(System.IO.File.ReadAllBytes(".\Scripts\AC130Files\20.png"))
             tex40 = New GTA.Texture(System.IO.File.ReadAllBytes(".\Scripts\AC130Files\40.png"))
             tex105 = New GTA.Texture(System.IO.File.ReadAllBytes(".\Scripts\AC130Files\105.png"))
-            text20mmTrace = New GTA.Texture(System.IO.File.ReadAllBytes(".\Scripts\AC130Files\20mmTrace.png"))
-            textDEAim = New GTA.Texture(System.IO.File.ReadAllBytes(".\Scripts\AC130Files\DeadEyeAim.png"))
+            tex20mmTrace = New GTA.Texture(System.IO.File.ReadAllBytes(".\Scripts\AC130Files\20mmTrace.png"))
+            texDEAim = New GTA.Texture(System.IO.File.ReadAllBytes(".\Scripts\AC130Files\DeadEyeAim.png"))
         Catch
         End Try
 
         'creating objects and vars
         Try
-            Dim tmp As dot40mm, tmp2 As dot40mm, i As Short
+            Dim createBullet As dot40mm, bullet As dot40mm, i As Short
             createObject(Rocket, "cj_rpg_rocket", Vector3.Zero, 10)
             createObject(plane, "cj_plane_1", Vector3.Zero, 10)
             createObject(camAimHUDObj, "cj_dart_1", Vector3.Zero, 10)
@@ -138,20 +138,20 @@ Public Class AC130
             End If
 
             'if the list is populated after deleting the objects...
-            For Each tmp2 In dot40mmList
-                If Exists(tmp2.bullet) Then tmp2.bullet.Delete()
+            For Each bullet In dot40mmList
+                If Exists(bullet.bullet) Then bullet.bullet.Delete()
             Next
 
             dot40mmList.Clear()
 
             For i = 1 To 10
-                tmp = New dot40mm(vecOriginalPos + Vector3.WorldUp * 30, plane)
+                createBullet = New dot40mm(vecOriginalPos + Vector3.WorldUp * 30, plane)
                 Wait(10)
 
                 ' Only grenades that exist are kept, so the pool can hold fewer than ten.
-                If Exists(tmp.bullet) Then
-                    GTA.Native.Function.Call("SET_OBJECT_COLLISION", tmp.bullet, False)
-                    dot40mmList.Add(tmp)
+                If Exists(createBullet.bullet) Then
+                    GTA.Native.Function.Call("SET_OBJECT_COLLISION", createBullet.bullet, False)
+                    dot40mmList.Add(createBullet)
                 End If
             Next
 
@@ -193,7 +193,7 @@ Public Class AC130
                 If Not Exists(veh.v) OrElse veh.removeTime <> -666 AndAlso veh.removeTime <= 0 Then veh.delete()
             Next
 
-            Dim createPed As NVPed, createVeh As NVVeh, foundCreate As Boolean = False, foundPed As Boolean = False
+            Dim createPed As NVPed, createVeh As NVVeh, foundCreate As Boolean = False, foundTracked As Boolean = False
 
             'Add object if it's not in, put the light with another object, just find the ped. 
             'Do the same for the vehicles
@@ -204,16 +204,16 @@ Public Class AC130
                 ' The player and dead peds get no light.
                 If Exists(p) AndAlso p <> Player.Character AndAlso p.Health > 0 Then
                     Try
-                        foundPed = False
+                        foundTracked = False
                         foundCreate = False
 
                         For Each pedItem In NVPedList
-                            If pedItem.p = p Then foundPed = True : Exit For
+                            If pedItem.p = p Then foundTracked = True : Exit For
                         Next
 
                         ' A new ped first reuses an entry whose ped no longer exists, keeping its
                         ' lights. Only then is a new entry with two new lights made.
-                        If Not foundPed Then
+                        If Not foundTracked Then
                             For Each pedItem In NVPedList
                                 If Not Exists(pedItem.p) Then
                                     createPed = pedItem
@@ -256,17 +256,17 @@ Public Class AC130
                 ' new entry with lights for its own dimensions, since that entry's were deleted above.
                 If Exists(v) AndAlso v.Health > 0 AndAlso v <> Player.Character.CurrentVehicle Then 'Do not add your own vehicle
                     Try
-                        foundPed = False
-                        For Each realVeh In NVVehList
-                            If realVeh.v = v Then foundPed = True : Exit For
+                        foundTracked = False
+                        For Each vehItem In NVVehList
+                            If vehItem.v = v Then foundTracked = True : Exit For
                         Next
 
-                        If Not foundPed Then
+                        If Not foundTracked Then
                             foundCreate = False
 
-                            For Each realVeh In NVVehList
-                                If Not Exists(realVeh.v) Then
-                                    createVeh = realVeh
+                            For Each vehItem In NVVehList
+                                If Not Exists(vehItem.v) Then
+                                    createVeh = vehItem
                                     foundCreate = True
                                     Exit For
                                 End If
@@ -566,8 +566,8 @@ Public Class AC130
     Private tex20 As GTA.Texture
     Private tex40 As GTA.Texture
     Private tex105 As GTA.Texture
-    Private text20mmTrace As GTA.Texture
-    Private textDEAim As GTA.Texture
+    Private tex20mmTrace As GTA.Texture
+    Private texDEAim As GTA.Texture
     Dim bDeadEye As Boolean = False
     Dim findTargetTime As Double
     Dim DETarget As targetFound
@@ -963,7 +963,7 @@ Public Class AC130
     Private Function targetedObj(pos As Vector3, maxDist As Double)
         Dim findTarget As Ped = Nothing
         Dim findTargetDist As Double
-        Dim findTargetVeh As GTA.Vector3
+        Dim rayPoint As GTA.Vector3
         Dim vec As Vector3 = pos
 
         ' Every 200 intervalFix units, the target is dropped and candidates are rescanned within
@@ -979,9 +979,9 @@ Public Class AC130
                 findTargetDist = veh.Position.DistanceTo(Game.CurrentCamera.Position)
                 ' This is the point on the camera ray at the candidate's own distance. Being
                 ' within 1.5 units of it counts as under the crosshair.
-                findTargetVeh = Game.CurrentCamera.Position + Game.CurrentCamera.Direction * findTargetDist
+                rayPoint = Game.CurrentCamera.Position + Game.CurrentCamera.Direction * findTargetDist
 
-                If veh.Position.DistanceTo(findTargetVeh) < 1.5 Then
+                If veh.Position.DistanceTo(rayPoint) < 1.5 Then
                     DETarget.reset()
                     DETarget.v = veh
                     DETarget.bVeh = True
@@ -998,9 +998,9 @@ Public Class AC130
         For Each nearPed In DEPossibleTargetPed
             If Exists(nearPed) AndAlso nearPed <> Player.Character Then
                 findTargetDist = nearPed.Position.DistanceTo(Game.CurrentCamera.Position)
-                findTargetVeh = Game.CurrentCamera.Position + Game.CurrentCamera.Direction * findTargetDist
+                rayPoint = Game.CurrentCamera.Position + Game.CurrentCamera.Direction * findTargetDist
 
-                If nearPed.Position.DistanceTo(findTargetVeh) < 1.5 Then
+                If nearPed.Position.DistanceTo(rayPoint) < 1.5 Then
                     ' Dead peds are only kept as a fallback, so a live ped on the ray wins.
                     If Not nearPed.isAlive OrElse nearPed.Health <= 0 Then
                         findTarget = nearPed
@@ -2078,7 +2078,7 @@ Public Class AC130
                     End If
 
                     If Not bDisableTextures AndAlso bDraw20mmTrace Then
-                        drawSpriteAux(e, text20mmTrace, 840, 525, 1680, 1050, 0, Color.White, False)
+                        drawSpriteAux(e, tex20mmTrace, 840, 525, 1680, 1050, 0, Color.White, False)
                         bDraw20mmTrace = False
                     End If
 
@@ -2095,7 +2095,7 @@ Public Class AC130
                     End If
                 Else ' If bDeadEye is active and aiming then Draw the DeadEye HUD
                     If Game.isGameKeyPressed(GameKey.Aim) OrElse (xControl.IsConnected AndAlso xControl.IsButtonDown(Buttons.LeftTrigger)) Then
-                        If Not bDisableTextures AndAlso Player.Character.isAlive Then drawSpriteAux(e, textDEAim, 840, 525, 1680, 1050, 0, Color.White, True)
+                        If Not bDisableTextures AndAlso Player.Character.isAlive Then drawSpriteAux(e, texDEAim, 840, 525, 1680, 1050, 0, Color.White, True)
                     End If
                 End If
                 If Not bDeadEye OrElse (bDeadEye AndAlso (Game.isGameKeyPressed(GameKey.Aim) OrElse (xControl.IsConnected AndAlso xControl.IsButtonDown(Buttons.LeftTrigger)))) Then
