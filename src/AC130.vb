@@ -402,7 +402,6 @@ Public Class AC130
     ''' </summary>
     Private Class NVVeh
         Public v As Vehicle = Nothing
-        Private tmpLight As GTA.Light
         Private lights As New List(Of GTA.Light)
         Private vehZ As Double = 0
         Private vehX As Double = 0
@@ -424,14 +423,12 @@ Public Class AC130
                         ' One light per unit of width, capped at six, with at least three. A width
                         ' of 2.2 gives indexes 0..2, so three lights.
                         For i As Short = 0 To vehX
-                            tmpLight = New GTA.Light(Color.Green, vehZ * 1.7, 1000)
-                            lights.Add(tmpLight)
+                            lights.Add(New GTA.Light(Color.Green, vehZ * 1.7, 1000))
                             If lights.Count > 5 Then Exit For 'Because of max number of lights
                         Next
 
                         If lights.Count < 3 Then
-                            tmpLight = New GTA.Light(Color.Green, vehZ * 1.7, 1000)
-                            lights.Add(tmpLight)
+                            lights.Add(New GTA.Light(Color.Green, vehZ * 1.7, 1000))
                         End If
 
                         ' Spreads the lights over the length plus 2, narrowed by 0.9. A length of
@@ -532,7 +529,6 @@ Public Class AC130
     Dim bCrosshair As Boolean = True
     Dim playerPosAux As Vector3
     Dim trainList As New List(Of trains)
-    Dim trainItem As trains
 
     Dim shakeCam As Double = 0
     Dim shakeCamAmount As Double = 0
@@ -1831,7 +1827,7 @@ Public Class AC130
             End If
 
             ' The previous rocket trail effect is stopped before a new one starts.
-            If rocketEffect <> 0 Then GTA.Native.Function.Call("stop_ptfx", New GTA.Native.Parameter() {rocketEffect})
+            If rocketEffect <> 0 Then GTA.Native.Function.Call("stop_ptfx", rocketEffect)
             rocketEffect = GTA.Native.Function.Call(Of Integer)("START_PTFX_ON_OBJ", _
                                                                     "weap_rocket_player", _
                                                                     Rocket, _
@@ -1920,8 +1916,7 @@ Public Class AC130
                                                       Vector3.WorldUp * 4)
                                     If tmpVeh.Position.DistanceTo(start) <= 20 Then tmpVeh.PetrolTankHealth = -1
                                 Else
-                                    trainItem = New trains(tmpVeh)
-                                    trainList.Add(trainItem)
+                                    trainList.Add(New trains(tmpVeh))
                                     ' Light lists are cleared before the train is deleted, since
                                     ' they may still hold it.
                                     ClearNVLists()
