@@ -1495,7 +1495,7 @@ Public Class AC130
         Else
             ' Fires when the 20mm is selected and either a DeadEye shot was requested or, in
             ' normal mode, the shot key or A is held. Holding fires every 20 intervalFix units.
-            If currWeapon = 2 AndAlso (bDeadEyeShoot OrElse (Not bDeadEyeShoot AndAlso ((Not bDeadEye AndAlso (Game.isKeyPressed(hkShoot) OrElse (xControl.IsConnected AndAlso xControl.IsButtonDown(Buttons.A)))) OrElse DEShoots > 0))) Then
+            If currWeapon = 2 AndAlso (bDeadEyeShoot OrElse (Not bDeadEye AndAlso (Game.isKeyPressed(hkShoot) OrElse (xControl.IsConnected AndAlso xControl.IsButtonDown(Buttons.A)))) OrElse DEShoots > 0) Then
                 timeShoot20mm = 20
                 Dim door As Short = 0, tmpVeh As GTA.Vehicle, nearPed As Ped
                 If Not bDeadEye Then
